@@ -527,6 +527,10 @@ Module CodeStuff
         Return "c:\RenveRia"
         'MUST BE HARDCODED for security reasons.
     End Function
+    Public Function GetCCInstance() As String
+        ' The SQL LocalDB instance that CheckLocalDBConnection connects to.
+        Return "RenveRia"
+    End Function
     Public Sub LogUpdate(UpdateText As String)
         'This is for the INSTALLER
         Dim MyFile As System.IO.StreamWriter

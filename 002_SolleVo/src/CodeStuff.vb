@@ -886,6 +886,10 @@ Module CodeStuff
         ' "\".
         Return "c:\RenveRia"
     End Function
+    Public Function GetCCInstance() As String
+        ' The SQL LocalDB instance that the installer creates and CheckLocalDBConnection opens.
+        Return "RenveRia"
+    End Function
 
     Public Sub LogUpdate(ByVal UpdateText As String)
         ' Before CreateDirectories sets UpdatesLocationPath, this path is "Logs\InstallLog.txt",
