@@ -188,7 +188,7 @@ Public Class Form1
         _Downloader = New WebFileDownloader()
 
         ' Download a file with progress
-        _Downloader.DownloadFileWithProgress("https://secure.lumen.example/downloads/" & FileName, downloadLocationPath & FileName)
+        _Downloader.DownloadFileWithProgress(Configuration.ConfigurationManager.AppSettings("DownloadLocation") & FileName, downloadLocationPath & FileName)
 
         DownloadFile = True
         ' Polls every 2 s until a handler sets a flag. 200 polls is 400 s, after which it stops
