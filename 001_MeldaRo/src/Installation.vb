@@ -194,7 +194,7 @@ Module Installation
             CloudStuff.Decompress(fi)
             ' Delete old CC Windows file
             Form1.UpdateLog("Delete CC Windows from Front End Folder", False)
-            cName = GetWorkingdDir() & "\FrontEnd\CareControl.accdb"
+            cName = GetWorkingdDir() & "\FrontEnd\RenveRia.accdb"
             If IO.File.Exists(cName) Then System.IO.File.Delete(cName)
             'Store where we can refer back to it later
             Form1.UpdateLog("Move CC Windows to Front End Folder", False)
@@ -228,7 +228,7 @@ Module Installation
             'Check if CC is a trusted location in Access.  If not set it here.
             Form1.UpdateLog("Check if Care Control is Trusted Location", False)
             regtrust = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", "Not There")
-            If regtrust Is Nothing Then
+            If regtrust Is Nothing Or regtrust = "Not There" Then
                 Form1.UpdateLog("Care Control not trusted - set Reg Key", False)
                 My.Computer.Registry.CurrentUser.CreateSubKey("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0")
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", Replace(UpdatesLocationPath, "Update\", "FrontEnd\", , , CompareMethod.Text))
@@ -351,10 +351,10 @@ Module Installation
     Private Function RemoveCCWindows(ByRef ErrorGenerated As String) As Boolean
         Try
             Form1.UpdateLog("Attempt to Remove CC WIndows - Starting", False)
-            If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\FrontEnd\CareControl.accdb") Then
+            If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\FrontEnd\RenveRia.accdb") Then
                 Form1.UpdateLog("Attempt to delete CC Windows", False)
                 Try
-                    My.Computer.FileSystem.DeleteFile(GetWorkingdDir() & "\FrontEnd\CareControl.accdb")
+                    My.Computer.FileSystem.DeleteFile(GetWorkingdDir() & "\FrontEnd\RenveRia.accdb")
                 Catch ex As Exception
                     TidyQuit(ex.Message, "Delete CC Windows", "")
                     Exit Function
