@@ -420,9 +420,9 @@ Module CodeStuff
             Form1.UpdateLog("Check if RenveRia is Trusted Location", False)
             Dim IsItTrusted As String
             IsItTrusted = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", "Not There")
-            ' Only a missing Location0 key gives Nothing. If the key exists, its Path, or "Not
-            ' There", is taken as already trusted.
-            If IsItTrusted Is Nothing Then
+            ' A missing Location0 key gives Nothing on Windows and the default "Not There" under
+            ' Mono; either means not trusted. If the key has a Path, it is taken as trusted.
+            If IsItTrusted Is Nothing Or IsItTrusted = "Not There" Then
                 'now create the registry fix
                 Form1.UpdateLog("RenveRia not trusted - set Reg Key", False)
                 My.Computer.Registry.CurrentUser.CreateSubKey("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0")
@@ -507,7 +507,7 @@ Module CodeStuff
                 Form1.UpdateLog("Check the Trusted Location Key is in place for CC Windows", False)
                 Dim IsItTrusted As String
                 IsItTrusted = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", "Not There")
-                If IsItTrusted Is Nothing Then
+                If IsItTrusted Is Nothing Or IsItTrusted = "Not There" Then
                     Form1.UpdateLog("Key is not in place so will need to Register CC Windows", False)
                     RegisterCCWindows()
                 Else
@@ -535,10 +535,10 @@ Module CodeStuff
                 WriteInstalltionLog("Register CC DLL " & CCVersion)
 
             Else
-                ' A missing CLSID key gives Nothing and counts as not registered; registration is
-                ' then redone without a download.
+                ' A missing CLSID key gives Nothing, or the default "Not There", and counts as not
+                ' registered; registration is then redone without a download.
                 CCregLocation = My.Computer.Registry.GetValue("HKEY_CLASSES_ROOT\RenveRiaSystems.CloudCode\CLSID", "", "Not There")
-                If CCregLocation <> "Not Installed" And Not CCregLocation Is Nothing And ForceAll = False Then
+                If CCregLocation <> "Not There" And Not CCregLocation Is Nothing And ForceAll = False Then
                     Form1.UpdateLog("CC DLL Is Registered", False)
                 Else
                     Form1.UpdateLog("CC DLL Not registered", False)
