@@ -547,8 +547,10 @@ Module CodeStuff
         LogUpdate("Params " & ParamString)
         LogUpdate("**** ERROR END *****")
         'Dont tell the user to email the file.  Give them a file location and some identity as where to put it.
+        ' Only a run's first error is shown: Application.Exit has run after it, and under Mono a
+        ' message box shown after that keeps the program from ever ending.
+        If TidyQuitCalled = False Then MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Update\Logs\ directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         TidyQuitCalled = True
-        MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Update\Logs\ directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Call Application.Exit()
     End Sub
     Public Function CCIsNotRunning() As Boolean

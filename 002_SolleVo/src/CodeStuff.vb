@@ -908,12 +908,14 @@ Module CodeStuff
         LogUpdate("Params " & ParamString)
         LogUpdate("**** ERROR END *****")
 
+        ' Only a run's first error is shown: Application.Exit has run after it, and under Mono a
+        ' message box shown after that keeps the program from ever ending.
+        If TidyQuitCalled = False Then MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Logs directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         ' TidyQuit only sets this flag and asks the application to exit. Application.Exit returns
         ' to the caller, so the calling code keeps running. That is why StartProcess tests
         ' TidyQuitCalled before every step.
         TidyQuitCalled = True
 
-        MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Logs directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Application.Exit()
 
     End Sub
