@@ -75,7 +75,6 @@ Public Class InstallerTests
     Sub Removal_pass_unregisters_and_deletes_the_DLL_front_end_and_LocalDB()
         Host.Run(Sub()
                      StandIns()
-                     IO.Directory.CreateDirectory("c:\RenveRia\Downloads\")
                      Write("DraraRel.dll", "dll")
                      Write("DraraRel.tlb", "tlb")
                      Write("FrontEnd\RenveRia.accdb", "front end")
