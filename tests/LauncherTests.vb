@@ -85,8 +85,8 @@ Public Class LauncherTests
                      SolleVo.CodeStuff.CreateDirectories()
                      SolleVo.CodeStuff.LaunchMeldaRo(True)
                      Assert.Contains("MeldaRo.exe AdminMode", Started())
-                     Write("InstallationActions.txt", "Stop SQL LocalDB")
-                     SolleVo.CodeStuff.StartProcess()
+                     AddHandler Launcher().Load, Sub() Write("InstallationActions.txt", "Stop SQL LocalDB")
+                     Application.Run(Launcher())
                  End Sub)
 
         Assert.Contains("Error in Sub: CheckInstallerTasks", Read(Log))

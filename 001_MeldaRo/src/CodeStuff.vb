@@ -548,7 +548,7 @@ Module CodeStuff
         LogUpdate("**** ERROR END *****")
         'Dont tell the user to email the file.  Give them a file location and some identity as where to put it.
         ' Only a run's first error is shown: Application.Exit has run after it, and under Mono a
-        ' message box shown after that keeps the program from ever ending.
+        ' message box or DoEvents after that takes the one quit message that can end the program.
         If TidyQuitCalled = False Then MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Update\Logs\ directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         TidyQuitCalled = True
         Call Application.Exit()

@@ -20,12 +20,13 @@ Public Class Form1
     Dim ClickCount As Long
 
     ''' <summary>
-    ''' Appends a timestamped line to Logs\InstallLog.txt on every call. SkipForm True writes only
-    ''' to the file, leaving CurrentLog and Label4 untouched.
+    ''' Appends a timestamped line to Logs\InstallLog.txt on every call. SkipForm True, or a TidyQuit
+    ''' before, writes only to the file, leaving CurrentLog and Label4 untouched.
     ''' </summary>
     Sub UpdateLog(ByVal UpdateText As String, Optional SkipForm As Boolean = False)
         Try
-            If SkipForm = False Then
+            ' After TidyQuit the window has closed and nothing may pump messages (see TidyQuit).
+            If SkipForm = False And TidyQuitCalled = False Then
 
 
                 If Len(CurrentLog) > 0 Then

@@ -4,13 +4,14 @@ Public Class Form1
 
 
     ''' <summary>
-    ''' Adds the line to CurrentLog and Label4 unless SkipForm is True; the timestamped file line is
-    ''' written either way.
+    ''' Adds the line to CurrentLog and Label4 unless SkipForm is True or TidyQuit has run; the
+    ''' timestamped file line is written either way.
     ''' </summary>
     Public Sub UpdateLog(UpdateText As String, Optional SkipForm As Boolean = False)
         Dim MyLogFile As IO.StreamWriter
         Try
-            If SkipForm = False Then
+            ' After TidyQuit the window has closed and nothing may pump messages (see TidyQuit).
+            If SkipForm = False And TidyQuitCalled = False Then
                 If Len(CurrentLog) > 0 Then
                     CurrentLog = CurrentLog & UpdateText & vbCrLf
                 Else
