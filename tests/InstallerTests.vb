@@ -31,15 +31,15 @@ Public Class InstallerTests
 
         Assert.Contains("Admin Mode Arguments", Read(Log))
         Assert.Equal(6, Read(Log).Split({"File Download Completed"}, StringSplitOptions.None).Length - 1)
-        For Each Expected In {"/Framework/v4.0.30319/regasm.exe c:\RenveRia\DraraRel.DLL /unregister",
-                              "/Framework64/v4.0.30319/regasm.exe c:\RenveRia\DraraRel.DLL /unregister",
+        For Each Expected In {"/Framework/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /unregister",
+                              "/Framework64/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /unregister",
                               "SqlLocaLDBx64.MSI /qn", "sqlncli.MSI /qn", "Access365Setup.exe /configure c:\RenveRia\Downloads\CCO365Access64.xml",
-                              "/Framework64/v4.0.30319/regasm.exe c:\RenveRia\DraraRel.DLL /tlb /CodeBase"}
+                              "/Framework64/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /tlb /CodeBase"}
             Assert.Contains(Expected, Started())
         Next
         Assert.DoesNotContain("SqlLocalDb", Started())
         Assert.Equal("Stand-in content of RenveRia64.accdb.gz" & vbLf, Read("FrontEnd\RenveRia.accdb"))
-        Assert.Equal("Stand-in content of RenveRiaSystems.dll64.gz" & vbLf, Read("DraraRel.dll"))
+        Assert.Equal("Stand-in content of RenveRiaSystems.dll64.gz" & vbLf, Read("RenveRiaSystems.dll"))
         Assert.True(IO.File.Exists("c:\RenveRia\FrontEnd\LocalSettings.txt"))
         Assert.False(IO.File.Exists("c:\RenveRia\InstallationActions.txt"))
     End Sub
@@ -75,19 +75,19 @@ Public Class InstallerTests
     Sub Removal_pass_unregisters_and_deletes_the_DLL_front_end_and_LocalDB()
         Host.Run(Sub()
                      StandIns()
-                     Write("DraraRel.dll", "dll")
-                     Write("DraraRel.tlb", "tlb")
+                     Write("RenveRiaSystems.dll", "dll")
+                     Write("RenveRiaSystems.tlb", "tlb")
                      Write("FrontEnd\RenveRia.accdb", "front end")
                      Write("InstallationActions.txt", "Remove All of CC")
                      RunInstaller()
                  End Sub)
 
         Assert.Empty(Dialogs)
-        Assert.Contains("/Framework/v4.0.30319/regasm.exe c:\RenveRia\DraraRel.DLL /unregister", Started())
-        Assert.Contains("/Framework64/v4.0.30319/regasm.exe c:\RenveRia\DraraRel.DLL /unregister", Started())
+        Assert.Contains("/Framework/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /unregister", Started())
+        Assert.Contains("/Framework64/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /unregister", Started())
         Assert.Contains("SqlLocalDb.exe"" stop RenveRia", Started())
         Assert.Contains("SqlLocalDb.exe"" delete RenveRia", Started())
-        Assert.False(IO.File.Exists("c:\RenveRia\DraraRel.dll") Or IO.File.Exists("c:\RenveRia\DraraRel.tlb"))
+        Assert.False(IO.File.Exists("c:\RenveRia\RenveRiaSystems.dll") Or IO.File.Exists("c:\RenveRia\RenveRiaSystems.tlb"))
         Assert.False(IO.File.Exists("c:\RenveRia\FrontEnd\RenveRia.accdb"))
         Assert.False(IO.File.Exists("c:\RenveRia\InstallationActions.txt"))
     End Sub
@@ -169,7 +169,7 @@ Public Class InstallerTests
         Assert.Contains("Access365Setup.exe /configure c:\RenveRia\Downloads\CCO365Access64.xml", Started())
         Assert.Equal("C:\Program Files\Microsoft Office\Root\Office16\", Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\MSACCESS.EXE", "Path", ""))
         Assert.Equal("front end", Read("FrontEnd\RenveRia.accdb"))
-        Assert.Equal("library", Read("DraraRel.dll"))
+        Assert.Equal("library", Read("RenveRiaSystems.dll"))
         Assert.False(IO.File.Exists("c:\RenveRia\Downloads\RenveRia64.accdb.gz"))
         Assert.False(IO.File.Exists("c:\RenveRia\InstallationActions.txt"))
     End Sub
@@ -206,7 +206,7 @@ Public Class InstallerTests
 
         Dim Starts() As String = Started().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"stop RenveRia", "delete RenveRia", "create RenveRia", "start RenveRia"}, Starts.Take(4).Select(Function(Line) Line.Substring(Line.IndexOf("SqlLocalDb.exe"" ") + 16)))
-        Assert.EndsWith("/Framework/v4.0.30319/regasm.exe c:\RenveRia\DraraRel.DLL /tlb /CodeBase", Starts(4))
+        Assert.EndsWith("/Framework/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /tlb /CodeBase", Starts(4))
         Assert.Equal(5, Starts.Length)
         Assert.Equal("c:\RenveRia\FrontEnd\", Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", ""))
         Assert.Equal("settings" & Environment.NewLine, Read("FrontEnd\LocalSettings.txt"))

@@ -169,7 +169,7 @@ Module Installation
             'Store where we can refer back to it later
             Form1.UpdateLog("Move CC DLL to Working Folder", False)
             xName = Replace(xName2, ".gz", "", , , 1)
-            IO.File.Move(xName, GetWorkingdDir() & "\DraraRel.dll")
+            IO.File.Move(xName, GetWorkingdDir() & "\RenveRiaSystems.dll")
             If System.IO.File.Exists(xName2) Then System.IO.File.Delete(xName2)
             InstallCCDLLFile = True
         Catch ex As Exception
@@ -270,11 +270,11 @@ Module Installation
             Dim regcheck As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WOW6432Node\Microsoft\NET Framework Setup\NDP\v4\Full", "InstallPath", "No Path")
             Form1.UpdateLog("Key Value: " & regcheck, False)
             Try
-                Dim StartInfo As New System.Diagnostics.ProcessStartInfo(regcheck & "regasm.exe", Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /unregister")
+                Dim StartInfo As New System.Diagnostics.ProcessStartInfo(regcheck & "regasm.exe", Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /unregister")
                 StartInfo.UseShellExecute = False
                 StartInfo.WorkingDirectory = GetWorkingdDir()
                 StartInfo.CreateNoWindow = True
-                Form1.UpdateLog("Full Path of Regasm With Params: " & regcheck & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /unregister", False)
+                Form1.UpdateLog("Full Path of Regasm With Params: " & regcheck & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /unregister", False)
                 Try
                     SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                     SpawnedProcess.WaitForExit()
@@ -297,11 +297,11 @@ Module Installation
             End Try
             Form1.UpdateLog("Unregister 64 BIT DLL", False)
             Try
-                Dim StartInfo As New System.Diagnostics.ProcessStartInfo(Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe", Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /unregister")
+                Dim StartInfo As New System.Diagnostics.ProcessStartInfo(Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe", Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /unregister")
                 StartInfo.UseShellExecute = False
                 StartInfo.WorkingDirectory = GetWorkingdDir()
                 StartInfo.CreateNoWindow = True
-                Form1.UpdateLog("Full Path of Regasm With Params: " & Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /unregister", False)
+                Form1.UpdateLog("Full Path of Regasm With Params: " & Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /unregister", False)
                 Try
                     SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                     SpawnedProcess.WaitForExit()
@@ -325,17 +325,17 @@ Module Installation
             ' Delete CC Files
             Form1.UpdateLog("Attempt to delete DLL", False)
             Try
-                If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\DraraRel.dll") Then
-                    My.Computer.FileSystem.DeleteFile(GetWorkingdDir() & "\DraraRel.dll")
+                If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\RenveRiaSystems.dll") Then
+                    My.Computer.FileSystem.DeleteFile(GetWorkingdDir() & "\RenveRiaSystems.dll")
                 End If
-                If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\DraraRel.tlb") Then
-                    My.Computer.FileSystem.DeleteFile(GetWorkingdDir() & "\DraraRel.tlb")
+                If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\RenveRiaSystems.tlb") Then
+                    My.Computer.FileSystem.DeleteFile(GetWorkingdDir() & "\RenveRiaSystems.tlb")
                 End If
             Catch ex As Exception
                 TidyQuit(ex.Message, "Delete DLL Files Failed", "")
                 Exit Function
             End Try
-            If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\DraraRel.dll") = False And My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\DraraRel.tlb") = False Then
+            If My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\RenveRiaSystems.dll") = False And My.Computer.FileSystem.FileExists(GetWorkingdDir() & "\RenveRiaSystems.tlb") = False Then
                 Form1.UpdateLog("Delete DLL Successful", False)
             Else
                 TidyQuit("CC Dll Files are still present after attempted removal.", "Delete DLL Files Failed", "")
@@ -544,11 +544,11 @@ Module Installation
             If InStr(ProcType, "32", CompareMethod.Text) > 0 Then
                 Form1.UpdateLog("Register 32 BIT DLL", False)
                 Try
-                    Dim StartInfo As New System.Diagnostics.ProcessStartInfo(regcheck & "regasm.exe", Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /tlb /CodeBase")
+                    Dim StartInfo As New System.Diagnostics.ProcessStartInfo(regcheck & "regasm.exe", Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /tlb /CodeBase")
                     StartInfo.UseShellExecute = False
                     StartInfo.WorkingDirectory = GetWorkingdDir()
                     StartInfo.CreateNoWindow = True
-                    Form1.UpdateLog("Full Path of Regasm With Params: " & regcheck & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /tlb /CodeBase", False)
+                    Form1.UpdateLog("Full Path of Regasm With Params: " & regcheck & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /tlb /CodeBase", False)
                     Try
                         SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                         SpawnedProcess.WaitForExit()
@@ -578,11 +578,11 @@ Module Installation
             Else
                 Form1.UpdateLog("Register 64 BIT DLL", False)
                 Try
-                    Dim StartInfo As New System.Diagnostics.ProcessStartInfo(Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe", Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /tlb /CodeBase")
+                    Dim StartInfo As New System.Diagnostics.ProcessStartInfo(Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe", Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /tlb /CodeBase")
                     StartInfo.UseShellExecute = False
                     StartInfo.WorkingDirectory = GetWorkingdDir()
                     StartInfo.CreateNoWindow = True
-                    Form1.UpdateLog("Full Path of Regasm With Params: " & Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\DraraRel.DLL" & Chr(34) & " /tlb /CodeBase", False)
+                    Form1.UpdateLog("Full Path of Regasm With Params: " & Replace(regcheck, "Framework", "Framework64", , , CompareMethod.Text) & "regasm.exe" & Chr(34) & GetWorkingdDir() & "\RenveRiaSystems.DLL" & Chr(34) & " /tlb /CodeBase", False)
                     Try
                         SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                         SpawnedProcess.WaitForExit()
