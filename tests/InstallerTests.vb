@@ -71,10 +71,13 @@ Public Class InstallerTests
         Assert.Equal(Ran, Read(Log).Contains("Start Download of File: Missing.gz"))
     End Sub
 
-    <Fact>
-    Sub Removal_pass_unregisters_and_deletes_the_DLL_front_end_and_LocalDB()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Sub Removal_pass_unregisters_and_deletes_the_DLL_front_end_and_LocalDB_where_it_is_installed(LocalDB As Boolean)
         Host.Run(Sub()
                      StandIns()
+                     If Not LocalDB Then IO.File.Delete("C:\Program Files\Microsoft SQL Server\110\Tools\Binn\SqlLocalDb.exe")
                      Write("RenveRiaSystems.dll", "dll")
                      Write("RenveRiaSystems.tlb", "tlb")
                      Write("FrontEnd\RenveRia.accdb", "front end")
@@ -85,8 +88,8 @@ Public Class InstallerTests
         Assert.Empty(Dialogs)
         Assert.Contains("/Framework/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /unregister", Started())
         Assert.Contains("/Framework64/v4.0.30319/regasm.exe c:\RenveRia\RenveRiaSystems.DLL /unregister", Started())
-        Assert.Contains("SqlLocalDb.exe"" stop RenveRia", Started())
-        Assert.Contains("SqlLocalDb.exe"" delete RenveRia", Started())
+        Assert.Equal(LocalDB, Started().Contains("SqlLocalDb.exe"" stop RenveRia"))
+        Assert.Equal(LocalDB, Started().Contains("SqlLocalDb.exe"" delete RenveRia"))
         Assert.False(IO.File.Exists("c:\RenveRia\RenveRiaSystems.dll") Or IO.File.Exists("c:\RenveRia\RenveRiaSystems.tlb"))
         Assert.False(IO.File.Exists("c:\RenveRia\FrontEnd\RenveRia.accdb"))
         Assert.False(IO.File.Exists("c:\RenveRia\InstallationActions.txt"))

@@ -524,6 +524,7 @@ Module Installation
         Dim chkx As String
         Try
             Form1.UpdateLog("Attempt to Remove CC LocalDB - Starting", False)
+            RemoveCCLocalDB = True
             If My.Computer.FileSystem.FileExists("C:\Program Files\Microsoft SQL Server\110\Tools\Binn\SqlLocalDb.exe") Then
                 Form1.UpdateLog("Attempt to stop and delete SQL Server Instance", False)
                 RemoveCCLocalDB = StopSQLLocalDB()
