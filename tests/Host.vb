@@ -9,7 +9,7 @@ Friend Module Host
 
     Public ReadOnly Top As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
     Public Folder As String
-    ''' <summary>Each dialog shown: its caption, then the text of its controls, joined by "|".</summary>
+    ''' <summary>Each dialog shown: its caption, a message box's text, then the text of its controls, joined by "|".</summary>
     Public ReadOnly Dialogs As New List(Of String)
 
     Sub New()
@@ -45,7 +45,8 @@ Friend Module Host
                         For Each Shown In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
                             Age(Shown) = If(Age.ContainsKey(Shown), Age(Shown), 0) + 1
                             If Age(Shown) < 7 Then Continue For
-                            Dialogs.Add(Shown.Text & "|" & String.Join("|", Shown.Controls.Cast(Of Control)().Select(Function(c) c.Text)))
+                            Dim Message As Reflection.FieldInfo = Shown.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                            Dialogs.Add(Shown.Text & "|" & If(Message Is Nothing, "", Message.GetValue(Shown) & "|") & String.Join("|", Shown.Controls.Cast(Of Control)().Select(Function(c) c.Text)))
                             Shown.DialogResult = If(Pending.Count > 0, Pending.Dequeue(), DialogResult.OK)
                         Next
                     End Sub

@@ -91,6 +91,7 @@ Public Class LauncherTests
 
         Assert.Contains("Error in Sub: CheckInstallerTasks", Read(Log))
         Assert.StartsWith("CC Launcher Error|", Dialogs.Single())
+        Assert.Contains("c:\RenveRia\Update\Logs\ directory", Dialogs.Single())
         Assert.Equal({"Stop SQL LocalDB"}, Actions())
     End Sub
 

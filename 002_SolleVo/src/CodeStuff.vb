@@ -910,7 +910,7 @@ Module CodeStuff
 
         ' Only a run's first error is shown: Application.Exit has run after it, and under Mono a
         ' message box or DoEvents after that takes the one quit message that can end the program.
-        If TidyQuitCalled = False Then MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Logs directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        If TidyQuitCalled = False Then MessageBox.Show("Unfortunately something has gone wrong.  Please check the InstallLog.txt in the " & GetWorkingdDir() & "\Update\Logs\ directory.", "CC Launcher Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         ' TidyQuit only sets this flag and asks the application to exit. Application.Exit returns
         ' to the caller, so the calling code keeps running. That is why StartProcess tests
         ' TidyQuitCalled before every step.
