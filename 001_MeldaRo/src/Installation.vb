@@ -726,8 +726,11 @@ Module Installation
         Try
             Form1.UpdateLog("Starting to create SQL Login Account", False)
             conn.Open()
-            Dim cmd As OleDbCommand = New OleDbCommand("CREATE LOGIN [CareControl] WITH PASSWORD=N'YOUR_SQL_PASSWORD', DEFAULT_DATABASE=[Master], DEFAULT_LANGUAGE=[British], CHECK_EXPIRATION=OFF, CHECK_POLICY=OFF", conn)
+            ' The password is the SQLAccountPassword setting in App.config. CREATE LOGIN takes no
+            ' parameter, so the parameter is quoted into the statement on the server.
+            Dim cmd As OleDbCommand = New OleDbCommand("DECLARE @Password nvarchar(128) = ?; EXEC(N'CREATE LOGIN [CareControl] WITH PASSWORD=N' + QUOTENAME(@Password, '''') + N', DEFAULT_DATABASE=[Master], DEFAULT_LANGUAGE=[British], CHECK_EXPIRATION=OFF, CHECK_POLICY=OFF')", conn)
             cmd.CommandType = CommandType.Text
+            cmd.Parameters.AddWithValue("@Password", Configuration.ConfigurationManager.AppSettings("SQLAccountPassword"))
             cmd.ExecuteNonQuery()
             cmd = New OleDbCommand("ALTER SERVER ROLE [sysadmin] ADD MEMBER [CareControl]", conn)
             cmd.CommandType = CommandType.Text
@@ -738,7 +741,10 @@ Module Installation
             conn.Close()
             CreateSQLAccount = CheckLocalDBConnection()
         Catch ex As Exception
+            TidyQuit(ex.Message, "CreateSQLAccount", "")
             Return False
+        Finally
+            conn.Close()
         End Try
     End Function
 End Module
