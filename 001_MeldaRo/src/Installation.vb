@@ -628,7 +628,11 @@ Module Installation
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
             SpawnedProcess.WaitForExit()
+            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
+            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            ' 3010: installed, and a restart is needed (/norestart).
+            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
             InstallSQLServer = True
         Catch ex As Exception
             sqlLocation = "File: " & sqlFile & " - Check log: " & UpdatesLocationPath & "Logs\SQLInstall.Log"
@@ -650,7 +654,11 @@ Module Installation
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
 
             SpawnedProcess.WaitForExit()
+            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
+            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            ' 3010: installed, and a restart is needed.
+            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
 
             InstallAccessRuntime = True
             ' Set the Registry to point to the first location Access 365 looks for a runtime install location.
@@ -695,7 +703,11 @@ Module Installation
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
             SpawnedProcess.WaitForExit()
+            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
+            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            ' 3010: installed, and a restart is needed (/norestart).
+            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
             InstallSQLClientTools = True
         Catch ex As Exception
             sqlLocation = "File: " & sqlFile & " - Check log: " & UpdatesLocationPath & "Logs\SQLClientInstall.Log"
@@ -712,7 +724,11 @@ Module Installation
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
             SpawnedProcess.WaitForExit()
+            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
+            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            ' 3010: installed, and a restart is needed (/norestart).
+            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
             InstallDotNetFix = True
         Catch ex As Exception
             sqlLocation = "File: NDP40-KB2544514-x86-x64.exe"
