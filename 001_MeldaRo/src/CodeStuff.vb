@@ -194,7 +194,7 @@ Module CodeStuff
             Else
                 Dim Value As String = My.Computer.Registry.GetValue("HKEY_CLASSES_ROOT\RenveRiaSystems.CloudCode\CLSID", "", "Not There")
                 ' ForceAll re-queues registration even when the class is registered.
-                If Value <> "Not Installed" And Value IsNot Nothing And ForceAll = False Then
+                If Value <> "Not There" And Value IsNot Nothing And ForceAll = False Then
                     Form1.UpdateLog("CC DLL is Registered", False)
                 Else
                     Form1.UpdateLog("CC DLL not registered", False)

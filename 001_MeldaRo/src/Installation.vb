@@ -153,7 +153,7 @@ Module Installation
         Catch ex As Exception
             TidyQuit(ex.Message, "CompleteAnyInstallationActions", "")
         Finally
-
+            If Not sr Is Nothing Then sr.Close()
         End Try
     End Sub
     Public Function InstallCCDLLFile(fName As String) As Boolean
@@ -230,7 +230,7 @@ Module Installation
             regtrust = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", "Not There")
             If regtrust Is Nothing Or regtrust = "Not There" Then
                 Form1.UpdateLog("Care Control not trusted - set Reg Key", False)
-                My.Computer.Registry.CurrentUser.CreateSubKey("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0")
+                My.Computer.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0").Close()
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0", "Path", Replace(UpdatesLocationPath, "Update\", "FrontEnd\", , , CompareMethod.Text))
             Else
                 Form1.UpdateLog("Care Control is trusted - Reg Key Exists - " & regtrust, False)
