@@ -361,7 +361,7 @@ Module CodeStuff
         Try
             'The MS Access path is the key to the install.
             GetMSAccessPath = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\App Paths\MSACCESS.EXE", "Path", "Not Installed")
-            If GetMSAccessPath = "Not Installed" Then
+            If GetMSAccessPath Is Nothing Or GetMSAccessPath = "Not Installed" Then
                 If My.Computer.FileSystem.FileExists("C:\Program Files (x86)\Microsoft Office\root\Office16\MSACCESS.EXE") Then
                     ' Folders found here end with a backslash; a registry value may not, which
                     ' LaunchCCWindows allows for.
@@ -425,7 +425,7 @@ Module CodeStuff
             If IsItTrusted Is Nothing Or IsItTrusted = "Not There" Then
                 'now create the registry fix
                 Form1.UpdateLog("RenveRia not trusted - set Reg Key", False)
-                My.Computer.Registry.CurrentUser.CreateSubKey("HKEY_CURRENT_USER\Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0")
+                My.Computer.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\Location0").Close()
                 ' The front end folder is derived from UpdatesLocationPath, for example
                 ' "c:\RenveRia\Update\" becomes "c:\RenveRia\FrontEnd\". CreateDirectories must have
                 ' set UpdatesLocationPath first.
