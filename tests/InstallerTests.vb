@@ -1,5 +1,5 @@
 ''' <summary>
-''' The installer, 001_MeldaRo: its form runs the actions file in four passes (removal, download,
+''' The installer, MeldaRo: its form runs the actions file in four passes (removal, download,
 ''' install, other actions) on the first timer tick.
 ''' </summary>
 Public Class InstallerTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The launcher, 002_SolleVo: it checks the machine, queues what is missing in the actions file,
+''' The launcher, SolleVo: it checks the machine, queues what is missing in the actions file,
 ''' runs the installer and opens the front end.
 ''' </summary>
 Public Class LauncherTests
