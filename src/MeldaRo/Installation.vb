@@ -7,7 +7,7 @@ Module Installation
 
     Sub CompleteAnyInstallationActions()
         Dim ErrorGenerated As String
-        Dim fileCopied As Boolean
+        Dim ActionSucceeded As Boolean
         Dim sr As System.IO.StreamReader
         Dim line As String
         Dim fName As String
@@ -15,22 +15,22 @@ Module Installation
             Form1.UpdateLog("Check Installer Actions - Starting", False)
             sr = My.Computer.FileSystem.OpenTextFileReader(GetWorkingdDir() & "\InstallationActions.txt")
             'Step thru deletes first
-            fileCopied = True
+            ActionSucceeded = True
             Do
                 line = sr.ReadLine()
                 Select Case line
                     Case Is = "Remove All of CC"
-                        fileCopied = RemoveCC(ErrorGenerated)
+                        ActionSucceeded = RemoveCC(ErrorGenerated)
                     Case Is = "Remove CC Windows"
-                        fileCopied = RemoveCCWindows(ErrorGenerated)
+                        ActionSucceeded = RemoveCCWindows(ErrorGenerated)
                     Case Is = "Remove CC DLL"
-                        fileCopied = RemoveCCDll(ErrorGenerated)
+                        ActionSucceeded = RemoveCCDll(ErrorGenerated)
                     Case Is = "Remove CC LocalDB"
-                        fileCopied = RemoveCCLocalDB(ErrorGenerated)
+                        ActionSucceeded = RemoveCCLocalDB(ErrorGenerated)
                     Case Else
                 End Select
-            Loop Until line Is Nothing Or fileCopied = False
-            If fileCopied = False Then
+            Loop Until line Is Nothing Or ActionSucceeded = False
+            If ActionSucceeded = False Then
                 TidyQuit("We need to remove CC and something has gone wrong.", "CompleteAnyInstallationActions", ErrorGenerated)
                 sr.Close()
                 Exit Sub
@@ -64,13 +64,13 @@ Module Installation
                     ' Let's check the file is not already in the downloads folder.  It could be left over from a failed install.
                     If My.Computer.FileSystem.FileExists(downloadLocationPath & fName) Then
                         Form1.UpdateLog("Skipping " & fName & " as file already exists in downloads folder.", False)
-                        fileCopied = True
+                        ActionSucceeded = True
                     Else
-                        fileCopied = Form1.DownloadFile(fName)
+                        ActionSucceeded = Form1.DownloadFile(fName)
                     End If
                 End If
-            Loop Until line Is Nothing Or fileCopied = False
-            If fileCopied = False Then
+            Loop Until line Is Nothing Or ActionSucceeded = False
+            If ActionSucceeded = False Then
                 TidyQuit("A file download has failed and so the install cannot continue.", "CompleteAnyInstallationActions", fName)
                 sr.Close()
                 Exit Sub
@@ -81,35 +81,35 @@ Module Installation
                 line = sr.ReadLine()
                 If InStr(1, line, "Install", CompareMethod.Text) > 0 Then
                     Form1.UpdateLog("Install Action: " & line, False)
-                    fileCopied = True
+                    ActionSucceeded = True
                     Select Case line
                         Case Is = "Install SQL Server 32Bit"
-                            fileCopied = InstallSQLServer("SqlLocaLDBx86.MSI")
+                            ActionSucceeded = InstallSQLServer("SqlLocaLDBx86.MSI")
                         Case Is = "Install SQL Server 64Bit"
-                            fileCopied = InstallSQLServer("SqlLocaLDBx64.MSI")
+                            ActionSucceeded = InstallSQLServer("SqlLocaLDBx64.MSI")
                         Case Is = "Install SQL Client 32Bit"
-                            fileCopied = InstallSQLClientTools("sqlncli32.MSI")
+                            ActionSucceeded = InstallSQLClientTools("sqlncli32.MSI")
                         Case Is = "Install SQL Client 64Bit"
-                            fileCopied = InstallSQLClientTools("sqlncli.MSI")
+                            ActionSucceeded = InstallSQLClientTools("sqlncli.MSI")
                         Case Is = "Install DotNetFix"
-                            fileCopied = InstallDotNetFix()
+                            ActionSucceeded = InstallDotNetFix()
                         Case Else
                             If InStr(1, line, "Install Access Runtime", CompareMethod.Text) > 0 Then
                                 fName = Replace(line, "Install Access Runtime ", "")
-                                fileCopied = InstallAccessRuntime(fName)
+                                ActionSucceeded = InstallAccessRuntime(fName)
                             End If
                             If InStr(1, line, "Install CC Windows", CompareMethod.Text) > 0 Then
                                 fName = Replace(line, "Install CC Windows ", "")
-                                fileCopied = InstallCCWindowsFile(fName)
+                                ActionSucceeded = InstallCCWindowsFile(fName)
                             End If
                             If InStr(1, line, "Install CC DLL ", CompareMethod.Text) > 0 Then
                                 fName = Replace(line, "Install CC DLL ", "")
-                                fileCopied = InstallCCDLLFile(fName)
+                                ActionSucceeded = InstallCCDLLFile(fName)
                             End If
                     End Select
                 End If
-            Loop Until line Is Nothing Or fileCopied = False
-            If fileCopied = False Then
+            Loop Until line Is Nothing Or ActionSucceeded = False
+            If ActionSucceeded = False Then
                 TidyQuit("An installation has failed.  Please check the logs for more details.", "CompleteAnyInstallationActions", line)
                 sr.Close()
                 Exit Sub
@@ -120,31 +120,31 @@ Module Installation
                 line = sr.ReadLine()
                 If InStr(1, line, "Install", CompareMethod.Text) = 0 And InStr(1, line, "Download", CompareMethod.Text) = 0 And InStr(1, line, "Launch", CompareMethod.Text) = 0 Then
                     Form1.UpdateLog("Other Action: " & line, False)
-                    fileCopied = True
+                    ActionSucceeded = True
                     Select Case line
                         Case Is = "Stop SQL LocalDB"
-                            If RunningAsAdmin = False Then fileCopied = StopSQLLocalDB()
+                            If RunningAsAdmin = False Then ActionSucceeded = StopSQLLocalDB()
                         Case Is = "Remove SQL LocalDB"
-                            If RunningAsAdmin = False Then fileCopied = DeleteSQLLocalDB()
+                            If RunningAsAdmin = False Then ActionSucceeded = DeleteSQLLocalDB()
                         Case Is = "Create SQL LocalDB"
-                            If RunningAsAdmin = False Then fileCopied = CreateSQLLocalDB()
+                            If RunningAsAdmin = False Then ActionSucceeded = CreateSQLLocalDB()
                         Case Is = "Start SQL LocalDB"
-                            If RunningAsAdmin = False Then fileCopied = StartSQLLocalDB()
+                            If RunningAsAdmin = False Then ActionSucceeded = StartSQLLocalDB()
                         Case Is = "Create SQL Account"
-                            If RunningAsAdmin = False Then fileCopied = CreateSQLAccount()
+                            If RunningAsAdmin = False Then ActionSucceeded = CreateSQLAccount()
                         Case Is = "Register CC Windows"
-                            fileCopied = RegisterCCWindows()
+                            ActionSucceeded = RegisterCCWindows()
                         Case Is = "Create Local Settings File"
-                            fileCopied = CopyLocalSettings()
+                            ActionSucceeded = CopyLocalSettings()
                         Case Else
                             If InStr(1, line, "Register CC DLL", CompareMethod.Text) > 0 Then
                                 fName = Replace(line, "Register CC DLL ", "")
-                                fileCopied = RegisterCCDLL(fName)
+                                ActionSucceeded = RegisterCCDLL(fName)
                             End If
                     End Select
                 End If
-            Loop Until line Is Nothing Or fileCopied = False
-            If fileCopied = False Then
+            Loop Until line Is Nothing Or ActionSucceeded = False
+            If ActionSucceeded = False Then
                 TidyQuit("An installation has failed.  Please check the logs for more details.", "CompleteAnyInstallationActions", line)
                 sr.Close()
                 Exit Sub
@@ -157,20 +157,20 @@ Module Installation
         End Try
     End Sub
     Public Function InstallCCDLLFile(fName As String) As Boolean
-        Dim xName As String
+        Dim UnpackedFile As String
         Try
-            Dim xName2 As String = downloadLocationPath & fName
+            Dim DownloadedFile As String = downloadLocationPath & fName
             'Decompress stage
             Form1.UpdateLog("Start Decompression of CC DLL", False)
             ' Get the stream of the source file.
-            Dim fi2 As New System.IO.FileInfo(xName2)
+            Dim fi As New System.IO.FileInfo(DownloadedFile)
             ' Decompress the file.
-            CloudStuff.Decompress(fi2)
+            CloudStuff.Decompress(fi)
             'Store where we can refer back to it later
             Form1.UpdateLog("Move CC DLL to Working Folder", False)
-            xName = Replace(xName2, ".gz", "", , , 1)
-            IO.File.Move(xName, GetWorkingdDir() & "\RenveRiaSystems.dll")
-            If System.IO.File.Exists(xName2) Then System.IO.File.Delete(xName2)
+            UnpackedFile = Replace(DownloadedFile, ".gz", "", , , 1)
+            IO.File.Move(UnpackedFile, GetWorkingdDir() & "\RenveRiaSystems.dll")
+            If System.IO.File.Exists(DownloadedFile) Then System.IO.File.Delete(DownloadedFile)
             InstallCCDLLFile = True
         Catch ex As Exception
             TidyQuit(ex.Message, "InstallCCDLLFile", "")
@@ -180,27 +180,27 @@ Module Installation
         End Try
     End Function
     Public Function InstallCCWindowsFile(fName) As Boolean
-        Dim xName2 As String
-        Dim xName As String
-        Dim cName As String
+        Dim DownloadedFile As String
+        Dim UnpackedFile As String
+        Dim FrontEndFile As String
         Try
             Form1.UpdateLog("Copy CC Windows File: " & fName, False)
             'Decompress stage
-            xName2 = downloadLocationPath & fName
+            DownloadedFile = downloadLocationPath & fName
             Form1.UpdateLog("Start Decompression of CC Windows", False)
             ' Get the stream of the source file.
-            Dim fi As New System.IO.FileInfo(xName2)
+            Dim fi As New System.IO.FileInfo(DownloadedFile)
             ' Decompress the file.
             CloudStuff.Decompress(fi)
             ' Delete old CC Windows file
             Form1.UpdateLog("Delete CC Windows from Front End Folder", False)
-            cName = GetWorkingdDir() & "\FrontEnd\RenveRia.accdb"
-            If IO.File.Exists(cName) Then System.IO.File.Delete(cName)
+            FrontEndFile = GetWorkingdDir() & "\FrontEnd\RenveRia.accdb"
+            If IO.File.Exists(FrontEndFile) Then System.IO.File.Delete(FrontEndFile)
             'Store where we can refer back to it later
             Form1.UpdateLog("Move CC Windows to Front End Folder", False)
-            xName = Replace(xName2, ".gz", "", , , 1)
-            IO.File.Move(xName, cName)
-            If System.IO.File.Exists(xName2) Then System.IO.File.Delete(xName2)
+            UnpackedFile = Replace(DownloadedFile, ".gz", "", , , 1)
+            IO.File.Move(UnpackedFile, FrontEndFile)
+            If System.IO.File.Exists(DownloadedFile) Then System.IO.File.Delete(DownloadedFile)
             InstallCCWindowsFile = True
         Catch ex As Exception
             TidyQuit(ex.Message, "InstallCCWindowsFile", "")
@@ -278,12 +278,12 @@ Module Installation
                 Try
                     SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                     SpawnedProcess.WaitForExit()
-                    Dim processRepairCode As Integer = SpawnedProcess.ExitCode
-                    If processRepairCode = 0 Then
-                        Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                    Dim ExitCode As Integer = SpawnedProcess.ExitCode
+                    If ExitCode = 0 Then
+                        Form1.UpdateLog("Exit Code:" & ExitCode, False)
                         Form1.UpdateLog("Unregistration Successful", False)
                     Else
-                        Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                        Form1.UpdateLog("Exit Code:" & ExitCode, False)
                         Form1.UpdateLog("Unregistration did not work - may not be a 32bit DLL", False)
                     End If
                     SpawnedProcess = Nothing
@@ -305,12 +305,12 @@ Module Installation
                 Try
                     SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                     SpawnedProcess.WaitForExit()
-                    Dim processRepairCode As Integer = SpawnedProcess.ExitCode
-                    If processRepairCode = 0 Then
-                        Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                    Dim ExitCode As Integer = SpawnedProcess.ExitCode
+                    If ExitCode = 0 Then
+                        Form1.UpdateLog("Exit Code:" & ExitCode, False)
                         Form1.UpdateLog("Unregistration Successful", False)
                     Else
-                        Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                        Form1.UpdateLog("Exit Code:" & ExitCode, False)
                         Form1.UpdateLog("Unregistration did not work - may not be a 64bit DLL", False)
                     End If
                     SpawnedProcess = Nothing
@@ -369,7 +369,6 @@ Module Installation
     End Function
     Private Function StopSQLLocalDB() As Boolean
         Try
-            Dim sqlLocation As String
             Dim StartInfo As New System.Diagnostics.ProcessStartInfo("""C:\Program Files\Microsoft SQL Server\110\Tools\Binn\SqlLocalDb.exe""", "stop " & Chr(34) & GetCCInstance() & Chr(34))
             StartInfo.UseShellExecute = False
             StartInfo.WorkingDirectory = GetWorkingdDir()
@@ -377,20 +376,19 @@ Module Installation
             Try
                 SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                 SpawnedProcess.WaitForExit()
-                Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+                Dim ExitCode As Integer = SpawnedProcess.ExitCode
                 SpawnedProcess = Nothing
-                If processRepairCode = 0 Then
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                If ExitCode = 0 Then
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Stop Successful", False)
                     StopSQLLocalDB = True
                 Else
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Stop Failed", False)
                     StopSQLLocalDB = True
                 End If
             Catch ex As Exception
-                sqlLocation = "SQL Stop Local DB"
-                TidyQuit(ex.Message, "StopSQLLocalDB", sqlLocation)
+                TidyQuit(ex.Message, "StopSQLLocalDB", "SQL Stop Local DB")
                 StopSQLLocalDB = False
                 Exit Function
             End Try
@@ -403,7 +401,6 @@ Module Installation
     End Function
     Private Function DeleteSQLLocalDB() As Boolean
         Try
-            Dim sqlLocation As String
             Dim StartInfo As New System.Diagnostics.ProcessStartInfo("""C:\Program Files\Microsoft SQL Server\110\Tools\Binn\SqlLocalDb.exe""", "delete " & Chr(34) & GetCCInstance() & Chr(34))
             StartInfo.UseShellExecute = False
             StartInfo.WorkingDirectory = GetWorkingdDir()
@@ -411,20 +408,19 @@ Module Installation
             Try
                 SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                 SpawnedProcess.WaitForExit()
-                Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+                Dim ExitCode As Integer = SpawnedProcess.ExitCode
                 SpawnedProcess = Nothing
-                If processRepairCode = 0 Then
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                If ExitCode = 0 Then
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Delete Instance Successful", False)
                     DeleteSQLLocalDB = True
                 Else
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Delete Instance Failed", False)
                     DeleteSQLLocalDB = True
                 End If
             Catch ex As Exception
-                sqlLocation = "SQL Delete Local DB"
-                TidyQuit(ex.Message, "DeleteSQLLocalDB", sqlLocation)
+                TidyQuit(ex.Message, "DeleteSQLLocalDB", "SQL Delete Local DB")
                 DeleteSQLLocalDB = False
                 Exit Function
             End Try
@@ -454,7 +450,6 @@ Module Installation
     End Function
     Private Function StartSQLLocalDB() As Boolean
         Try
-            Dim sqlLocation As String
             Dim StartInfo As New System.Diagnostics.ProcessStartInfo("""C:\Program Files\Microsoft SQL Server\110\Tools\Binn\SqlLocalDb.exe""", "start " & Chr(34) & GetCCInstance() & Chr(34))
             StartInfo.UseShellExecute = False
             StartInfo.WorkingDirectory = GetWorkingdDir()
@@ -462,20 +457,19 @@ Module Installation
             Try
                 SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                 SpawnedProcess.WaitForExit()
-                Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+                Dim ExitCode As Integer = SpawnedProcess.ExitCode
                 SpawnedProcess = Nothing
-                If processRepairCode = 0 Then
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                If ExitCode = 0 Then
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Start Successful", False)
                     StartSQLLocalDB = True
                 Else
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Start Failed", False)
                     StartSQLLocalDB = False
                 End If
             Catch ex As Exception
-                sqlLocation = "SQL Start Local DB"
-                TidyQuit(ex.Message, "StartSQLLocalDB", sqlLocation)
+                TidyQuit(ex.Message, "StartSQLLocalDB", "SQL Start Local DB")
                 StartSQLLocalDB = False
                 Exit Function
             End Try
@@ -488,7 +482,6 @@ Module Installation
     End Function
     Private Function CreateSQLLocalDB() As Boolean
         Try
-            Dim sqlLocation As String
             Dim StartInfo As New System.Diagnostics.ProcessStartInfo("""C:\Program Files\Microsoft SQL Server\110\Tools\Binn\SqlLocalDb.exe""", "create  " & Chr(34) & GetCCInstance() & Chr(34))
             StartInfo.UseShellExecute = False
             StartInfo.WorkingDirectory = GetWorkingdDir()
@@ -496,20 +489,19 @@ Module Installation
             Try
                 SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                 SpawnedProcess.WaitForExit()
-                Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+                Dim ExitCode As Integer = SpawnedProcess.ExitCode
                 SpawnedProcess = Nothing
-                If processRepairCode = 0 Then
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                If ExitCode = 0 Then
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Create Successful", False)
                     CreateSQLLocalDB = True
                 Else
-                    Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                    Form1.UpdateLog("Exit Code:" & ExitCode, False)
                     Form1.UpdateLog("Create Failed", False)
                     CreateSQLLocalDB = False
                 End If
             Catch ex As Exception
-                sqlLocation = "SQL Create Local DB"
-                TidyQuit(ex.Message, "CreateSQLLocalDB", sqlLocation)
+                TidyQuit(ex.Message, "CreateSQLLocalDB", "SQL Create Local DB")
                 CreateSQLLocalDB = False
                 Exit Function
             End Try
@@ -521,7 +513,6 @@ Module Installation
         End Try
     End Function
     Private Function RemoveCCLocalDB(ByRef ErrorGenerated As String) As Boolean
-        Dim chkx As String
         Try
             Form1.UpdateLog("Attempt to Remove CC LocalDB - Starting", False)
             RemoveCCLocalDB = True
@@ -536,7 +527,6 @@ Module Installation
         End Try
     End Function
     Private Function RegisterCCDLL(ProcType As String) As Boolean
-        Dim sqlLocation As String
         Try
             Form1.UpdateLog("Attempt to Register CC DLL - Starting" & ProcType, False)
             Form1.UpdateLog("Get Regasm Path: HKEY_LOCAL_MACHINE\SOFTWARE\WOW6432Node\Microsoft\NET Framework Setup\NDP\v4\Full", False)
@@ -553,26 +543,24 @@ Module Installation
                     Try
                         SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                         SpawnedProcess.WaitForExit()
-                        Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+                        Dim ExitCode As Integer = SpawnedProcess.ExitCode
                         SpawnedProcess = Nothing
-                        If processRepairCode = 0 Then
-                            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                        If ExitCode = 0 Then
+                            Form1.UpdateLog("Exit Code:" & ExitCode, False)
                             Form1.UpdateLog("Registration Successful", False)
                             RegisterCCDLL = True
                         Else
-                            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                            Form1.UpdateLog("Exit Code:" & ExitCode, False)
                             Form1.UpdateLog("Registration did not work", False)
                             RegisterCCDLL = False
                         End If
                     Catch ex As Exception
-                        sqlLocation = "32 Bit Regasm Register"
                         RegisterCCDLL = False
-                        TidyQuit(ex.Message, "RegisterCCDLL", sqlLocation)
+                        TidyQuit(ex.Message, "RegisterCCDLL", "32 Bit Regasm Register")
                         Exit Function
                     End Try
                 Catch ex As Exception
-                    sqlLocation = "32 Bit Regasm Register"
-                    TidyQuit(ex.Message, "RegisterCCDLL", sqlLocation)
+                    TidyQuit(ex.Message, "RegisterCCDLL", "32 Bit Regasm Register")
                     RegisterCCDLL = False
                     Exit Function
                 End Try
@@ -587,38 +575,34 @@ Module Installation
                     Try
                         SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
                         SpawnedProcess.WaitForExit()
-                        Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+                        Dim ExitCode As Integer = SpawnedProcess.ExitCode
                         SpawnedProcess = Nothing
-                        If processRepairCode = 0 Then
-                            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                        If ExitCode = 0 Then
+                            Form1.UpdateLog("Exit Code:" & ExitCode, False)
                             Form1.UpdateLog("Registration Successful", False)
                             RegisterCCDLL = True
                         Else
-                            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+                            Form1.UpdateLog("Exit Code:" & ExitCode, False)
                             Form1.UpdateLog("Registration did not work", False)
                             RegisterCCDLL = False
                         End If
                     Catch ex As Exception
-                        sqlLocation = "64 Bit Regasm Register"
-                        TidyQuit(ex.Message, "RegisterCCDLL", sqlLocation)
+                        TidyQuit(ex.Message, "RegisterCCDLL", "64 Bit Regasm Register")
                         RegisterCCDLL = False
                         Exit Function
                     End Try
                 Catch ex As Exception
-                    sqlLocation = "64 Bit Regasm Register"
-                    TidyQuit(ex.Message, "RegisterCCDLL", sqlLocation)
+                    TidyQuit(ex.Message, "RegisterCCDLL", "64 Bit Regasm Register")
                     RegisterCCDLL = False
                     Exit Function
                 End Try
             End If
         Catch ex As Exception
-            sqlLocation = "CC DLL Registration Issue"
-            TidyQuit(ex.Message, "RegisterCCDLL", sqlLocation)
+            TidyQuit(ex.Message, "RegisterCCDLL", "CC DLL Registration Issue")
             RegisterCCDLL = False
         End Try
     End Function
     Public Function InstallSQLServer(sqlFile As String) As Boolean
-        Dim sqlLocation As String
         Try
             Form1.UpdateLog("Starting Installation of SQL Local DB", False)
             Dim LogFileLocation As String
@@ -628,37 +612,32 @@ Module Installation
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
             SpawnedProcess.WaitForExit()
-            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+            Dim ExitCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
-            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            Form1.UpdateLog("Exit Code:" & ExitCode, False)
             ' 3010: installed, and a restart is needed (/norestart).
-            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
+            If ExitCode <> 0 And ExitCode <> 3010 Then Return False
             InstallSQLServer = True
         Catch ex As Exception
-            sqlLocation = "File: " & sqlFile & " - Check log: " & UpdatesLocationPath & "Logs\SQLInstall.Log"
-            TidyQuit(ex.Message, "InstallSQLServer", sqlLocation)
+            TidyQuit(ex.Message, "InstallSQLServer", "File: " & sqlFile & " - Check log: " & UpdatesLocationPath & "Logs\SQLInstall.Log")
             Return False
         End Try
     End Function
     Public Function InstallAccessRuntime(VersionNumber As String) As Boolean
-        Dim sqlLocation As String
         Try
             Form1.UpdateLog("Starting Installation of Access Runtime - " & VersionNumber & "bit - this may take 5 minutes!", False)
             ' Install Access
-            Dim LogFileLocation As String
-
-            LogFileLocation = UpdatesLocationPath & "Logs\SQLInstall.Log"
             Dim StartInfo As New System.Diagnostics.ProcessStartInfo(downloadLocationPath & "Access365Setup.exe", " /configure " & Chr(34) & downloadLocationPath & Replace("CCO365AccessXX.xml", "XX", VersionNumber) & Chr(34))
             StartInfo.UseShellExecute = True
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
 
             SpawnedProcess.WaitForExit()
-            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+            Dim ExitCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
-            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            Form1.UpdateLog("Exit Code:" & ExitCode, False)
             ' 3010: installed, and a restart is needed.
-            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
+            If ExitCode <> 0 And ExitCode <> 3010 Then Return False
 
             InstallAccessRuntime = True
             ' Set the Registry to point to the first location Access 365 looks for a runtime install location.
@@ -687,13 +666,11 @@ Module Installation
                 Return False
             End Try
         Catch ex As Exception
-            sqlLocation = "File: " & downloadLocationPath & "Access365Setup.exe - Check log: " & UpdatesLocationPath & "Logs"
-            TidyQuit(ex.Message, "InstallAccessRuntime", sqlLocation)
+            TidyQuit(ex.Message, "InstallAccessRuntime", "File: " & downloadLocationPath & "Access365Setup.exe - Check log: " & UpdatesLocationPath & "Logs")
             Return False
         End Try
     End Function
     Public Function InstallSQLClientTools(sqlFile As String) As Boolean
-        Dim sqlLocation As String
         Try
             Form1.UpdateLog("Starting Installation of SQL Client Tools", False)
             Dim LogFileLocation As String
@@ -703,20 +680,18 @@ Module Installation
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
             SpawnedProcess.WaitForExit()
-            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+            Dim ExitCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
-            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            Form1.UpdateLog("Exit Code:" & ExitCode, False)
             ' 3010: installed, and a restart is needed (/norestart).
-            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
+            If ExitCode <> 0 And ExitCode <> 3010 Then Return False
             InstallSQLClientTools = True
         Catch ex As Exception
-            sqlLocation = "File: " & sqlFile & " - Check log: " & UpdatesLocationPath & "Logs\SQLClientInstall.Log"
-            TidyQuit(ex.Message, "InstallSQLClientTools", sqlLocation)
+            TidyQuit(ex.Message, "InstallSQLClientTools", "File: " & sqlFile & " - Check log: " & UpdatesLocationPath & "Logs\SQLClientInstall.Log")
             Return False
         End Try
     End Function
     Public Function InstallDotNetFix() As Boolean
-        Dim sqlLocation As String
         Try
             Form1.UpdateLog("Starting Installation of Dot Net Fix", False)
             Dim StartInfo As New System.Diagnostics.ProcessStartInfo(downloadLocationPath & "NDP40-KB2544514-x86-x64.exe", "/q /norestart")
@@ -724,15 +699,14 @@ Module Installation
             StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             SpawnedProcess = System.Diagnostics.Process.Start(StartInfo)
             SpawnedProcess.WaitForExit()
-            Dim processRepairCode As Integer = SpawnedProcess.ExitCode
+            Dim ExitCode As Integer = SpawnedProcess.ExitCode
             SpawnedProcess = Nothing
-            Form1.UpdateLog("Exit Code:" & processRepairCode, False)
+            Form1.UpdateLog("Exit Code:" & ExitCode, False)
             ' 3010: installed, and a restart is needed (/norestart).
-            If processRepairCode <> 0 And processRepairCode <> 3010 Then Return False
+            If ExitCode <> 0 And ExitCode <> 3010 Then Return False
             InstallDotNetFix = True
         Catch ex As Exception
-            sqlLocation = "File: NDP40-KB2544514-x86-x64.exe"
-            TidyQuit(ex.Message, "InstallDotNetFix", sqlLocation)
+            TidyQuit(ex.Message, "InstallDotNetFix", "File: NDP40-KB2544514-x86-x64.exe")
             Return False
         End Try
     End Function
