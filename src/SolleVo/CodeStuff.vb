@@ -567,31 +567,31 @@ Module CodeStuff
     End Sub
 
     Private Function GetCCWindowsFile(SystemVersion As String) As String
-        Dim arrayCall(3) As String
-        Dim downloadFIle As String
+        Dim APIValues(3) As String
+        Dim downloadFile As String
 
         Try
             Form1.UpdateLog("Director Call using SiteCode " & SiteCode, False)
-            Dim DirectorLocation As String
-            If DirectorCall(DirectorLocation) = True Then
+            Dim DirectorIP As String
+            If DirectorCall(DirectorIP) = True Then
                 Form1.UpdateLog("IP Location Set " & IPAddress, False)
             Else
-                TidyQuit("The Site Code Is Not returning a Director Location.  Is there an Internet Problem?  Is the Site Code correct?", "GetCCWindowsFile", DirectorLocation)
+                TidyQuit("The Site Code Is Not returning a Director Location.  Is there an Internet Problem?  Is the Site Code correct?", "GetCCWindowsFile", DirectorIP)
                 Exit Function
             End If
 
-            arrayCall(0) = "CheckSystemVersion2"
-            arrayCall(1) = "CCWin"
-            arrayCall(2) = "1"
-            arrayCall(3) = "1"
+            APIValues(0) = "CheckSystemVersion2"
+            APIValues(1) = "CCWin"
+            APIValues(2) = "1"
+            APIValues(3) = "1"
 
             Form1.UpdateLog("Get Windows File Version - " & SystemVersion, False)
             Dim FileData As String
-            If APIPostCall(FileData, DirectorLocation, arrayCall) = True Then
+            If APIPostCall(FileData, DirectorIP, APIValues) = True Then
                 Form1.UpdateLog("Windows File Data returned " & FileData, False)
                 'so now going to pass back a selction.  the main function that calls determines if the request is for 32bit or 64bit version.
                 If InStr(FileData, "Failed") > 0 Then
-                    TidyQuit("Error gettings the windows file version.", "GetCCWindowsFile", DirectorLocation)
+                    TidyQuit("Error gettings the windows file version.", "GetCCWindowsFile", DirectorIP)
                     Exit Function
                 End If
                 ' The reply is split on ";" with the 32-bit file first and the 64-bit file second;
@@ -599,12 +599,12 @@ Module CodeStuff
                 ' flArray(1) throw, which is caught and ends in TidyQuit.
                 Dim flArray() As String = Split(FileData, ";")
                 If SystemVersion = "64Bit" Then
-                    downloadFIle = flArray(1)
+                    downloadFile = flArray(1)
                 Else
-                    downloadFIle = flArray(0)
+                    downloadFile = flArray(0)
                 End If
             Else
-                TidyQuit("Error gettings the windows file version.", "GetCCWindowsFile", DirectorLocation)
+                TidyQuit("Error gettings the windows file version.", "GetCCWindowsFile", DirectorIP)
             End If
 
         Catch ex As Exception
@@ -612,7 +612,7 @@ Module CodeStuff
         End Try
 
         ' Nothing on every failure path; the caller checks the length.
-        Return downloadFIle
+        Return downloadFile
     End Function
 
     ''' <summary>
@@ -655,10 +655,10 @@ Module CodeStuff
     Public Sub WriteVersionFile()
 
         Try
-            Form1.UpdateLog("Create Version File 3.4", False)
-            Dim objWriter2 As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(GetWorkingdDir() & "\InstallerVersion.txt", False, System.Text.Encoding.Default)
-            objWriter2.WriteLine(InstallerVersion)
-            objWriter2.Close()
+            Form1.UpdateLog("Create Version File " & InstallerVersion, False)
+            Dim objWriter As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(GetWorkingdDir() & "\InstallerVersion.txt", False, System.Text.Encoding.Default)
+            objWriter.WriteLine(InstallerVersion)
+            objWriter.Close()
         Catch ex As Exception
             TidyQuit(ex.Message, "WriteVersionFile")
         End Try
@@ -669,7 +669,7 @@ Module CodeStuff
 
             ' Identifier of the first processor. Later, any value not containing "x86"
             ' (case-insensitive) selects 64-bit downloads, including a missing value.
-            Dim CPUCommand As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\HARDWARE\DESCRIPTION\System\CentralProcessor\0", "Identifier", "")
+            Dim CPUData As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\HARDWARE\DESCRIPTION\System\CentralProcessor\0", "Identifier", "")
 
             Form1.UpdateLog("Check Core Components Installed - Starting", False)
             'check that SQL 2012 Local DB is installed
@@ -684,8 +684,8 @@ Module CodeStuff
             Else
                 Form1.UpdateLog("SQL Server needs to be installed - but which version?", False)
                 Form1.UpdateLog("Check Key HKEY_LOCAL_MACHINE\HARDWARE\DESCRIPTION\System\CentralProcessor\0", False)
-                Form1.UpdateLog("Key Value " & CPUCommand, False)
-                If InStr(CPUCommand, "x86", CompareMethod.Text) > 0 Then
+                Form1.UpdateLog("Key Value " & CPUData, False)
+                If InStr(CPUData, "x86", CompareMethod.Text) > 0 Then
                     WriteInstalltionLog("Download SQL Server 32Bit")
                     WriteInstalltionLog("Install SQL Server 32Bit")
                 Else
@@ -698,7 +698,7 @@ Module CodeStuff
 
                 ' Client tools are queued with the server because a machine without LocalDB is
                 ' assumed to lack them too.
-                If InStr(CPUCommand, "x86", CompareMethod.Text) > 0 Then
+                If InStr(CPUData, "x86", CompareMethod.Text) > 0 Then
                     WriteInstalltionLog("Download SQL Client 32Bit")
                     WriteInstalltionLog("Install SQL Client 32Bit")
                 Else
@@ -772,7 +772,7 @@ Module CodeStuff
                         Form1.UpdateLog("Office 365 Is Not installed - no other access Is installed", False)
                     End If
                     ' With no Office found, the processor identifier decides the bitness.
-                    If InStr(CPUCommand, "x86", CompareMethod.Text) > 0 Then
+                    If InStr(CPUData, "x86", CompareMethod.Text) > 0 Then
                         WriteInstalltionLog("Download Config 32 Bit")
                         CCVersion = "32"
                     Else
@@ -802,7 +802,7 @@ Module CodeStuff
             Form1.UpdateLog("Check Launcher Version Number...", False)
             'check the installed verison if it exists?
             'if no version number then it installs as there isnt one,
-            Form1.UpdateLog("Installer Version: 3.4", False)
+            Form1.UpdateLog("Installer Version: " & InstallerVersion, False)
             Form1.UpdateLog("CC Version: " & CCVers, False)
             ' GetInstallerVersion returns the whole file including the line break, for example
             ' "3.4" followed by CR LF, so InStr is used rather than equality. A missing file gives
@@ -842,14 +842,14 @@ Module CodeStuff
             Form1.UpdateLog("Check RenveRia Database Exists", False)
 
             Dim CommandString As String = "select * from sys.databases where name = 'RenveRia'"
-            Dim myCmd3 = New Data.OleDb.OleDbCommand(CommandString, LocalDBOLECnn)
-            Dim Reader3 As Data.OleDb.OleDbDataReader
-            Reader3 = myCmd3.ExecuteReader
+            Dim myCmd = New Data.OleDb.OleDbCommand(CommandString, LocalDBOLECnn)
+            Dim Reader As Data.OleDb.OleDbDataReader
+            Reader = myCmd.ExecuteReader
             ' An absent database is not a failure, because CC Windows creates it.
-            If Not Reader3.Read Then
+            If Not Reader.Read Then
                 Form1.UpdateLog("RenveRia DB does not exists - CC Windows will create", False)
             Else
-                Reader3.Close()
+                Reader.Close()
                 LocalDBOLECnn.Close()
                 LocalDBOLECnn.Dispose()
                 Form1.UpdateLog("Final check - can we connect to RenveRia DB", False)

@@ -68,8 +68,8 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim Seperator() As String = Environment.GetCommandLineArgs
-        Dim CommandStuff() As String
+        Dim CmdArgs() As String = Environment.GetCommandLineArgs
+        Dim ArgumentParts() As String
 
         ClickCount = 0
         CreateDirectories()
@@ -84,18 +84,18 @@ Public Class Form1
             UpdateLog("Launching CC Windows...")
             Label4.Visible = True
 
-            For i = 0 To UBound(Seperator)
+            For i = 0 To UBound(CmdArgs)
                 ' The match is case-sensitive and can be anywhere in the argument, including the
                 ' exe path at index 0.
-                If InStr(Seperator(i), "Upgrade") > 0 Then
-                    UpdateLog("Upgrade command argument passed: " & Seperator(i))
+                If InStr(CmdArgs(i), "Upgrade") > 0 Then
+                    UpdateLog("Upgrade command argument passed: " & CmdArgs(i))
                     ' The argument needs a colon; the version is the trimmed text after the first
                     ' colon, e.g. "Upgrade: 5.2 " gives "5.2".
-                    CommandStuff = Split(Seperator(i), ":")
+                    ArgumentParts = Split(CmdArgs(i), ":")
                     ' Each matching argument queues these three steps in this order.
                     WriteInstalltionLog("Remove CC Windows")
-                    WriteInstalltionLog("Download " & RTrim(LTrim(CommandStuff(1))))
-                    WriteInstalltionLog("Install CC Windows " & RTrim(LTrim(CommandStuff(1))))
+                    WriteInstalltionLog("Download " & RTrim(LTrim(ArgumentParts(1))))
+                    WriteInstalltionLog("Install CC Windows " & RTrim(LTrim(ArgumentParts(1))))
 
                 End If
 
